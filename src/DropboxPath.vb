@@ -171,6 +171,7 @@ Public Module DropboxPath
                 If r.HasRows = True Then
                     r.Read()
                     Dim strDecrypted As String = r.Item("value").ToString()
+                    r.Close()
                     strDecrypted = ByteArrayToStr(Convert.FromBase64String(strDecrypted))
                     ' Drops the leading type character and keeps text up to the first line feed;
                     ' with no line feed the length is -2, Substring throws and the inner catch
