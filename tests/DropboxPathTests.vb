@@ -43,8 +43,12 @@ Public Class DropboxPathTests
         Assert.Equal(newFolder, GetDbPath(Settings))
     End Sub
 
-    ''' <summary>Starts the program, closes the box titled <paramref name="title"/> and checks that it then exits.</summary>
+    ''' <summary>
+    ''' Starts the program, closes the box titled <paramref name="title"/> and checks that it then
+    ''' exits with the old folder and the settings as they were.
+    ''' </summary>
     Private Sub CloseBox(ByVal args As String, ByVal title As String)
+        Dim before = File.ReadAllBytes(Settings)
         Dim p = Start(args)
         Dim search As New ProcessStartInfo("timeout", "60 xdotool search --sync --name """ & title & """")
         search.UseShellExecute = False
@@ -55,6 +59,8 @@ Public Class DropboxPathTests
         Assert.False(String.IsNullOrEmpty(window), "no box titled " & title)
         Process.Start("xdotool", "key --window " & window & " Return").WaitForExit()
         Assert.True(p.WaitForExit(30000))
+        Assert.True(File.Exists(Path.Combine(OldFolder, "f.txt")))
+        Assert.Equal(before, File.ReadAllBytes(Settings))
     End Sub
 
     <Fact>
@@ -93,11 +99,8 @@ Public Class DropboxPathTests
         Try
             Assert.True(IsDropboxRunning())
             Dim target = Path.Combine(Root, "new")
-            Dim before = File.ReadAllBytes(Settings)
             CloseBox(target, "DropboxPath Error")
-            Assert.True(Directory.Exists(OldFolder))
             Assert.False(Directory.Exists(target))
-            Assert.Equal(before, File.ReadAllBytes(Settings))
         Finally
             dropbox.Kill()
             dropbox.WaitForExit()
@@ -108,10 +111,7 @@ Public Class DropboxPathTests
     Public Sub AbortsWhenNewFolderExists()
         Dim target = Path.Combine(Root, "taken")
         Directory.CreateDirectory(target)
-        Dim before = File.ReadAllBytes(Settings)
         CloseBox(target, "DropboxPath Error")
-        Assert.True(File.Exists(Path.Combine(OldFolder, "f.txt")))
         Assert.Empty(Directory.GetFileSystemEntries(target))
-        Assert.Equal(before, File.ReadAllBytes(Settings))
     End Sub
 End Class
