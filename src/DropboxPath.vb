@@ -98,10 +98,10 @@ Public Module DropboxPath
         'Move Dropbox
         Try
             Dim di As New System.IO.DirectoryInfo(strNewPath)
-            ' The parent must exist for Directory.Move; if the new path is a drive root, Parent is
-            ' Nothing and this throws before anything is moved.
+            ' Creates the parent folders; if the new path is a drive root, Parent is Nothing and
+            ' this throws before anything is moved. MoveDirectory copies and deletes across drives.
             Directory.CreateDirectory(di.Parent.FullName)
-            Directory.Move(strDbPath, strNewPath)
+            FileIO.FileSystem.MoveDirectory(strDbPath, strNewPath)
         Catch ex As Exception
             MsgBox("An error occurred while trying to move your Dropbox. DropboxPath will now abort:" & _
                    vbCrLf & vbCrLf & _
@@ -118,7 +118,7 @@ Public Module DropboxPath
             Try
                 ' Reached only when UpdateDbPath throws; moves the folder back so it matches the
                 ' path still in the settings.
-                Directory.Move(strNewPath, strDbPath)
+                FileIO.FileSystem.MoveDirectory(strNewPath, strDbPath)
             Catch ex2 As Exception
                 MsgBox("An error occurred while trying to update the Dropbox settings, and also when trying to restore your old Dropbox. DropboxPath will now abort." & _
                        vbCrLf & vbCrLf & _
@@ -178,7 +178,7 @@ Public Module DropboxPath
                     ' leaves the result empty.
                     strDecrypted = strDecrypted.Substring(1, strDecrypted.IndexOf(vbLf) - 1)
 
-                    strDecrypted = strDecrypted.Replace("\u005C", "\")
+                    strDecrypted = System.Text.RegularExpressions.Regex.Replace(strDecrypted, "\\u([0-9A-Fa-f]{4})", Function(m) ChrW(Convert.ToInt32(m.Groups(1).Value, 16)))
 
                     ' Leaves the result empty, so Main aborts on its FolderExists check instead of
                     ' moving a folder that is not there.
@@ -213,7 +213,8 @@ Public Module DropboxPath
 
             Dim sqlCmdConn As SQLiteCommand
 
-            Dim strNewPath As String = "V" & strPath.Replace("\", "\u005C") & vbLf & "p1" & vbLf & "."
+            ' The backslash and each character outside ASCII are written as \uXXXX.
+            Dim strNewPath As String = "V" & System.Text.RegularExpressions.Regex.Replace(strPath, "[\\\u0080-\uFFFF]", Function(m) "\u" & AscW(m.Value).ToString("X4")) & vbLf & "p1" & vbLf & "."
 
             strNewPath = Convert.ToBase64String(StrToByteArray(strNewPath))
 
@@ -243,7 +244,7 @@ Public Module DropboxPath
                     sqlCmdConn.CommandText = "UPDATE config SET value = @value WHERE key = 'dropbox_path';"
                     sqlCmdConn.ExecuteNonQuery()
                 Catch ex2 As Exception
-                    MsgBox(ex2.ToString)
+                    Throw
                 End Try
             End Try
 
@@ -251,7 +252,7 @@ Public Module DropboxPath
             sqlCmdConn.Dispose()
             sqlClnConn.Close()
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
     End Sub
 
@@ -277,8 +278,7 @@ Public Module DropboxPath
     Public Function StrToByteArray(ByVal strString As String) As Byte()
 
         Try
-            ' Characters outside ASCII become "?", so only ASCII paths survive being stored and
-            ' read back.
+            ' Characters outside ASCII become "?"; UpdateDbPath has already escaped them.
             Dim enc As New System.Text.ASCIIEncoding()
             Return enc.GetBytes(strString)
         Catch ex As Exception

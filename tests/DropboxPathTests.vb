@@ -73,6 +73,16 @@ Public Class DropboxPathTests
         ' Mono splits the command line as a POSIX shell does, so the trailing backslash goes in single quotes.
         Move("'" & second & "\' " & Settings, second)
         Assert.False(Directory.Exists(first))
+
+        ' A name outside ASCII is stored so that it reads back.
+        Dim third = Path.Combine(Root, "Dröpbox")
+        Move(third, third)
+
+        ' /dev/shm is another file system, so the folder is copied and deleted.
+        Dim other = Path.Combine("/dev/shm", Path.GetFileName(Root))
+        Move(other, other)
+        Assert.False(Directory.Exists(third))
+        Directory.Delete(other, True)
     End Sub
 
     <Fact>
@@ -104,6 +114,27 @@ Public Class DropboxPathTests
         Finally
             dropbox.Kill()
             dropbox.WaitForExit()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RestoresFolderWhenSettingsAreLocked()
+        ' Another process holds the write lock: one of this process's own would be released when
+        ' CloseBox reads the file.
+        Dim psi As New ProcessStartInfo("sqlite3", """" & Settings & """")
+        psi.UseShellExecute = False
+        psi.RedirectStandardInput = True
+        psi.RedirectStandardOutput = True
+        Dim holder = Process.Start(psi)
+        Try
+            holder.StandardInput.WriteLine("BEGIN IMMEDIATE; SELECT 'locked';")
+            Assert.Equal("locked", holder.StandardOutput.ReadLine())
+            Dim target = Path.Combine(Root, "new")
+            CloseBox(target, "DropboxPath Error")
+            Assert.False(Directory.Exists(target))
+        Finally
+            holder.StandardInput.Close()
+            holder.WaitForExit()
         End Try
     End Sub
 
